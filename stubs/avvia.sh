@@ -8,6 +8,7 @@ export TDS_PORTA="${TDS_PORTA:-14330}"
 "$QUI/servizi.sh"
 dotnet build -nologo -v q "$QUI/../src/SytaVan.vbproj" > /dev/null
 dotnet build -nologo -v q "$QUI/Notepad" -o "$QUI/Notepad/bin/out" > /dev/null
+chmod +x "$QUI/Notepad/bin/out/notepad.exe"
 BIN="$QUI/../src/bin/Debug/net48"
 sed "s/127\.0\.0\.1,14330/127.0.0.1,$TDS_PORTA/" "$QUI/profili/SytaVan.cfg" > "$BIN/SytaVan.cfg"
 cp "$QUI/profili/SytaVan_codificato.cfg" "$BIN/"
