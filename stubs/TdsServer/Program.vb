@@ -6,7 +6,7 @@ Module Program
     Sub Main()
         Dim nPorta As Integer = CInt(If(Environment.GetEnvironmentVariable("TDS_PORTA"), "14330"))
         Dim strPg As String = "Host=127.0.0.1;Port=" & If(Environment.GetEnvironmentVariable("PG_PORTA"), "54330") &
-            ";Username=" & If(Environment.GetEnvironmentVariable("PG_UTENTE"), "postgres") & ";Database="
+            ";Username=" & If(Environment.GetEnvironmentVariable("PG_UTENTE"), "postgres") & ";Pooling=false;Database="
         Dim oListener As New TcpListener(IPAddress.Loopback, nPorta)
         oListener.Start()
         Console.WriteLine("TdsServer in ascolto su 127.0.0.1:" & nPorta)

@@ -100,6 +100,8 @@ Public Class Sessione
         Try
             oPg = New NpgsqlConnection(strPgBase & strDb.ToLowerInvariant())
             oPg.Open()
+            ' I tipi si rileggono a ogni login: --reseed ricrea i database e con loro gli OID (citext).
+            oPg.ReloadTypes()
         Catch ex As Exception
             oPg = Nothing
             oRisp.Errore(4060, "Cannot open database """ & strDb & """ requested by the login. " & ex.Message)
@@ -228,7 +230,7 @@ Public Class Sessione
             End Using
             If bRpc Then oRisp.Byte_(&H79, 0, 0, 0, 0)
             oRisp.Done(If(bRpc, CByte(&HFE), CByte(&HFD)), 0, 0, 0)
-        Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is InvalidOperationException
+        Catch ex As Exception
             oRisp = New Risposta
             oRisp.Errore(50000, ex.Message)
             oRisp.Done(If(bRpc, CByte(&HFE), CByte(&HFD)), 2, 0, 0)
@@ -255,7 +257,7 @@ Public Class Sessione
                     oRisp.Byte_(&HE3) : oRisp.Parola(11) : oRisp.Byte_(CByte(nRichiesta + 2), 0, 8) : oRisp.Byte_(BitConverter.GetBytes(nTxId))
             End Select
             oRisp.Done(&HFD, 0, 0, 0)
-        Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is InvalidOperationException
+        Catch ex As Exception
             oTx = Nothing
             oRisp = New Risposta
             oRisp.Errore(3902, ex.Message)
