@@ -326,9 +326,9 @@ Public Class frmMain
     ' F5: apre l'elenco di ricerca se focus su griglia cod. IVA
     ' ============================================================
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, keyData As System.Windows.Forms.Keys) As Boolean
-        ' F5 opens the search only when the grid is the form's active control; returning True
-        ' marks the key as handled so it goes no further.
-        If keyData = Keys.F5 AndAlso Me.ActiveControl Is dgvIva Then
+        ' F5 opens the search only when the grid, or its cell editor while a code is typed, has
+        ' the focus; returning True marks the key as handled so it goes no further.
+        If keyData = Keys.F5 AndAlso dgvIva.ContainsFocus Then
             ApriRicerca()
             Return True
         End If
@@ -541,8 +541,9 @@ Public Class frmMain
     ' (tipo, natura, aliquota e % di indeducibilita')
     ' ============================================================
     Public Sub CaricaTabCiva()
-        ' dicCiva is rebuilt from scratch so codes removed from tabciva no longer count as valid.
-        dicCiva.Clear()
+        ' dicCiva is replaced only after a complete read, so codes removed from tabciva no longer
+        ' count as valid and a failed reread keeps the codes already loaded.
+        Dim dicNuovo As New Dictionary(Of Integer, CivaInfo)
         Using oCn As New SqlConnection(strConnAzienda)
             oCn.Open()
             ' La colonna tb_codiva27 puo' non esistere ancora
@@ -573,11 +574,12 @@ Public Class frmMain
                         End If
                         ' Assignment by key means a repeated code would replace the earlier entry
                         ' instead of raising an error.
-                        dicCiva(oCi.nCodice) = oCi
+                        dicNuovo(oCi.nCodice) = oCi
                     End While
                 End Using
             End Using
         End Using
+        dicCiva = dicNuovo
     End Sub
 
     ' Descrizione di un codice IVA presente in tabciva
@@ -661,7 +663,7 @@ Public Class frmMain
             ' All four fields must match exactly; e.g. old 22 and new 122 with equal rate but a
             ' different tb_tipiva fail with a message naming tipo IVA.
             If oCiOld.strTipIva <> oCiNew.strTipIva Then lstDiffer.Add("tipo IVA (tb_tipiva)")
-            If oCiOld.strNaturaIva <> oCiNew.strNaturaIva Then lstDiffer.Add("natura IVA (tb_nautra)")
+            If oCiOld.strNaturaIva <> oCiNew.strNaturaIva Then lstDiffer.Add("natura IVA (tb_natura)")
             If oCiOld.strAliq <> oCiNew.strAliq Then lstDiffer.Add("aliquota IVA (tb_aliq)")
             If oCiOld.strInded <> oCiNew.strInded Then lstDiffer.Add("% indeducibilita' (tb_inded)")
             If lstDiffer.Count > 0 Then

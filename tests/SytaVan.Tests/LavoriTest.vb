@@ -113,6 +113,18 @@ Public Class LavoriTest
             Assert.Equal({"122", "41,141"}, lstVisti)
             Assert.Equal("141", f.dgvIva.Rows(n).Cells(frmMain.nColNew).Value)
             Assert.Equal("Esente art. 10 DL 10/2026", f.dgvIva.Rows(n).Cells(frmMain.nColNewDesc).Value)
+            ' F5 mentre si scrive il codice: la ricerca parte dal testo digitato
+            n = f.dgvIva.Rows.Add("10", "", "", "", "")
+            f.dgvIva.Focus()
+            f.dgvIva.CurrentCell = f.dgvIva.Rows(n).Cells(frmMain.nColNew)
+            f.dgvIva.BeginEdit(True)
+            f.dgvIva.EditingControl.Text = "11"
+            ConDialoghi(Sub(d)
+                            lstVisti.Add(CType(d, frmCercaIva).txtFiltro.Text)
+                            CType(d, frmCercaIva).btnOk.PerformClick()
+                        End Sub, Sub() f.dgvIva.EditingControl.PreProcessMessage(Message.Create(f.dgvIva.EditingControl.Handle, &H100, New IntPtr(Keys.F5), IntPtr.Zero)))
+            Assert.Equal("11", lstVisti.Last())
+            Assert.Equal("110", f.dgvIva.Rows(n).Cells(frmMain.nColNew).Value)
         End Using
     End Sub
 
@@ -177,6 +189,18 @@ Public Class LavoriTest
             f.dicTabCondizioni.Remove("anagra")
             Aggiorna(f, lstMap)
             Assert.Equal("104,110,122,141 / 122,22,104 / 110,10,10 / 122-222,22-222,22-222 / 141,41 / 122-104,110- / 22", Fotografia())
+
+            ' tabciva che non si riesce a rileggere non svuota la mappatura salvata alla chiusura
+            Valori("sytacfg", "ALTER DATABASE ditta1 ALLOW_CONNECTIONS false")
+            SqlConnection.ClearAllPools()
+            Try
+                ConDialoghi(Sub(d) d.DialogResult = DialogResult.OK, Sub() bOk = f.ControllaMappatura(lstMap))
+            Finally
+                Valori("sytacfg", "ALTER DATABASE ditta1 ALLOW_CONNECTIONS true")
+                SqlConnection.ClearAllPools()
+            End Try
+            f.Close()
+            Assert.Equal("4>104;10>110;22>122;41>141", RigheXml("DITTA1"))
         End Using
     End Sub
 

@@ -49,7 +49,7 @@ Public Class RegoleTest
             Assert.Equal("Cod. IVA vecchio 555 non presente in tabciva.", Errore("555", ""))
             Assert.Equal("Cod. IVA vecchio 22 già presente in griglia.", Errore("22", "122"))
             Assert.Equal("Cod. IVA nuovo 1234 non presente in tabciva.", Errore("10", "1234"))
-            Assert.Equal("Cod. IVA nuovo 41 non compatibile con il vecchio 4: differisce per tipo IVA (tb_tipiva), natura IVA (tb_nautra), aliquota IVA (tb_aliq).", Errore("4", "41"))
+            Assert.Equal("Cod. IVA nuovo 41 non compatibile con il vecchio 4: differisce per tipo IVA (tb_tipiva), natura IVA (tb_natura), aliquota IVA (tb_aliq).", Errore("4", "41"))
             Assert.Equal("", Errore("0", ""))
             Assert.Equal("", Errore("10", "110"))
         End Using
