@@ -48,8 +48,7 @@ Public Class frmMain
     Public Const nColOld As Integer = 0
     ''' <summary>
     ''' Column indices of dgvIva; they must match the order in which CostruisciUi adds the five
-    ''' columns, because cells are read and written by these numbers, and ValidaRiga and
-    ''' ControllaMappatura also use the literal values 0 and 2 for the old and new code columns.
+    ''' columns, because cells are read and written by these numbers.
     ''' </summary>
     Public Const nColOldDesc As Integer = 1
     Public Const nColNew As Integer = 2
@@ -633,8 +632,8 @@ Public Class frmMain
         ' valid, old code not repeated, and, only if a new code is given, new code valid and
         ' fiscally equal to the old one. An empty new code passes here; ControllaMappatura rejects
         ' it before an update.
-        Dim strOld As String = Testo(oRow, 0)
-        Dim strNew As String = Testo(oRow, 2)
+        Dim strOld As String = Testo(oRow, nColOld)
+        Dim strNew As String = Testo(oRow, nColNew)
         If strOld.Length = 0 Then
             strErr = "Cod. IVA vecchio obbligatorio."
             Return False
@@ -1019,10 +1018,10 @@ Public Class frmMain
                 ' A Riga without a numeric CodIvaVecchio is skipped; a missing or empty
                 ' CodIvaNuovo becomes -1, shown as a blank cell. Codes are not checked here, so
                 ' one absent from tabciva shows an empty description and fails validation later.
-                If Not Integer.TryParse(Convert.ToString(oEl.Attribute("CodIvaVecchio")?.Value), nOld) Then Continue For
+                If Not Integer.TryParse(oEl.Attribute("CodIvaVecchio")?.Value, nOld) Then Continue For
                 Dim nNew As Integer
-                If Not Integer.TryParse(Convert.ToString(oEl.Attribute("CodIvaNuovo")?.Value), nNew) Then nNew = -1
-                AggiungiRiga(nOld, nNew, Convert.ToString(oEl.Attribute("Note")?.Value))
+                If Not Integer.TryParse(oEl.Attribute("CodIvaNuovo")?.Value, nNew) Then nNew = -1
+                AggiungiRiga(nOld, nNew, oEl.Attribute("Note")?.Value)
             Next
         Finally
             bCaricamento = False
@@ -1421,16 +1420,16 @@ Public Class frmMain
             ' Descriptions are refreshed from the reread data before each row is validated.
             AggiornaDescrizioni(oRow)
             Dim strErr As String = ""
-            ' nColErr selects the cell to focus: 0 for old-code problems, 2 when the message
-            ' concerns the new code or the new code is missing.
-            Dim nColErr As Integer = 0
+            ' nColErr selects the cell to focus: nColOld for old-code problems, nColNew when the
+            ' message concerns the new code or the new code is missing.
+            Dim nColErr As Integer = nColOld
             If Not ValidaRiga(oRow, strErr) Then
                 ' Anomalia sul codice nuovo: la cella da correggere e' quella del codice nuovo
-                If strErr.StartsWith("Cod. IVA nuovo", StringComparison.OrdinalIgnoreCase) Then nColErr = 2
+                If strErr.StartsWith("Cod. IVA nuovo", StringComparison.OrdinalIgnoreCase) Then nColErr = nColNew
             ElseIf Testo(oRow, nColNew).Length = 0 Then
                 ' Codice IVA vecchio senza mappatura: non aggiornabile
                 strErr = "Cod. IVA vecchio " & Testo(oRow, nColOld) & " senza mappatura: codice IVA nuovo non compilato."
-                nColErr = 2
+                nColErr = nColNew
             End If
             ' A faulty row gets its error icon; only the first faulty cell is remembered for
             ' focusing.
