@@ -50,10 +50,10 @@ Public NotInheritable Class Program
         End Try
 
         ' For example, Ditta1.cfg gives Ditta1.
-        Dim strAppsName As String = IO.Path.GetFileNameWithoutExtension(strCfgFile)
+        Dim strNomeProfilo As String = IO.Path.GetFileNameWithoutExtension(strCfgFile)
 
         ' 3) Avvio della UI 
-        Application.Run(New frmMain(strConnString, strAppsName))
+        Application.Run(New frmMain(strConnString, strNomeProfilo))
 
     End Sub
 
