@@ -194,7 +194,7 @@ Public Class LavoriTest
             Valori("sytacfg", "ALTER DATABASE ditta1 ALLOW_CONNECTIONS false")
             SqlConnection.ClearAllPools()
             Try
-                ConDialoghi(Sub(d) d.DialogResult = DialogResult.OK, Sub() bOk = f.ControllaMappatura(lstMap))
+                ConDialoghi(Sub(d) d.DialogResult = DialogResult.OK, Sub() f.ControllaMappatura(lstMap))
             Finally
                 Valori("sytacfg", "ALTER DATABASE ditta1 ALLOW_CONNECTIONS true")
                 SqlConnection.ClearAllPools()
